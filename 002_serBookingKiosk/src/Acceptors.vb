@@ -73,7 +73,7 @@ Public Class Acceptors
         End Get
     End Property
 
-    Private _LastDepositBill As libBookingKiosk.MEIBillAcceptor.MEI_Denominations = libBookingKiosk.MEIBillAcceptor.MEI_Denominations.none
+    Private _LastDepositBill As libBookingKiosk.MEIBillAcceptor.MEI_Denominations = libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_UNKNOWN_DENOM
     Private _MaxDepositAmount As Integer = 0
     Private _MaxDepositEnabled As Boolean = False
     Public Property MaxDepositAmount() As Integer
@@ -473,7 +473,7 @@ Public Class Acceptors
                         _Log.AddEntry(BookingLog.LogSource.Acceptors, "Finish = true")
                     Else
                         TimeoutStopAttempts = TimeoutStopAttempts + 1
-                        If _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.STACKING) Then
+                        If _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_STACKING) Then
                             TimeoutStopAttempts = 0
                             WaitStop = False
                         End If
@@ -483,9 +483,9 @@ Public Class Acceptors
                     ' when it has none and is idling or returning with no bill stacking or
                     ' stacked. Otherwise the state is logged and the check repeats.
                     If (_BillAcceptor.Timeouts > 24) Or ((_BillAcceptor.Timeouts = 0) And _
-                                                         Not _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.STACKING) And _
-                                                         Not _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.STACKED) And _
-                                                         (_BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.IDLING) Or _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.RETURNNING))) Then
+                                                         Not _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_STACKING) And _
+                                                         Not _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_STACKED) And _
+                                                         (_BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_IDLING) Or _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_RETURNING))) Then
                         Try
                             _Log.AddEntry(BookingLog.LogSource.Acceptors, "BillAcceptorStoping = False")
                             _BillAcceptor.Enable = False
@@ -495,7 +495,7 @@ Public Class Acceptors
                         Catch ex As Exception
                         End Try
                     Else
-                        _Log.AddEntry(BookingLog.LogSource.Acceptors, "Can't stop bill acceptor:::Timeouts: " & _BillAcceptor.Timeouts & " : STACKING = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.STACKING) & " : STACKED = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.STACKED) & " : IDLING = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.IDLING) & " : RETURNING = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.RETURNNING))
+                        _Log.AddEntry(BookingLog.LogSource.Acceptors, "Can't stop bill acceptor:::Timeouts: " & _BillAcceptor.Timeouts & " : STACKING = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_STACKING) & " : STACKED = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_STACKED) & " : IDLING = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_IDLING) & " : RETURNING = " & _BillAcceptor.AcceptorResponse.Status(MEIBillAcceptor.MEIStatusDecoder.MEI_Status_Type.MARS_RETURNING))
                     End If
                 End If
             End If
@@ -666,15 +666,15 @@ Public Class Acceptors
         Try
             _Log.AddEntry(BookingLog.LogSource.Acceptors, "CoinAcceptorStackedHWI: " & Denomination.ToString)
             Select Case Denomination
-                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.One_Cent
+                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.OneCent
                     depAmount = DepositAmountEnum.OneCent
-                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.Five_Cent
+                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.FiveCent
                     depAmount = DepositAmountEnum.FiveCent
-                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.Ten_Cent
+                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.TenCent
                     depAmount = DepositAmountEnum.TenCent
-                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.TwentyFive_Cent
+                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.TwentyFiveCent
                     depAmount = DepositAmountEnum.TwentyFiveCent
-                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.Hundred_Cent
+                Case libBookingKiosk.clHw200Coin.CoinDenominationsEnum.HundredCent
                     depAmount = DepositAmountEnum.HundredCent
                 Case Else
                     Reject = True
@@ -706,17 +706,17 @@ Public Class Acceptors
         Try
             _Log.AddEntry(BookingLog.LogSource.Acceptors, "CoinAcceptorStackedMEI: " & Denomination.ToString)
             Select Case Denomination
-                Case libBookingKiosk.hii.CoinDenominationsEnum.One_Cent
+                Case libBookingKiosk.hii.CoinDenominationsEnum.OneCent
                     depAmount = DepositAmountEnum.OneCent
-                Case libBookingKiosk.hii.CoinDenominationsEnum.Five_Cent
+                Case libBookingKiosk.hii.CoinDenominationsEnum.FiveCent
                     depAmount = DepositAmountEnum.FiveCent
-                Case libBookingKiosk.hii.CoinDenominationsEnum.Ten_Cent
+                Case libBookingKiosk.hii.CoinDenominationsEnum.TenCent
                     depAmount = DepositAmountEnum.TenCent
-                Case libBookingKiosk.hii.CoinDenominationsEnum.TwentyFive_Cent
+                Case libBookingKiosk.hii.CoinDenominationsEnum.TwentyFiveCent
                     depAmount = DepositAmountEnum.TwentyFiveCent
-                Case libBookingKiosk.hii.CoinDenominationsEnum.Fifty_Cent
+                Case libBookingKiosk.hii.CoinDenominationsEnum.FiftyCent
                     depAmount = DepositAmountEnum.FiftyCent
-                Case libBookingKiosk.hii.CoinDenominationsEnum.One_Dollar
+                Case libBookingKiosk.hii.CoinDenominationsEnum.HundredCent
                     ' The one-dollar coin maps to HundredCent, the same value as in the other coin
                     ' handlers.
                     depAmount = DepositAmountEnum.HundredCent
@@ -806,31 +806,31 @@ Public Class Acceptors
                 _Log.AddEntry(BookingLog.LogSource.Acceptors, "BillAcceptorStacked: " & Denomination.ToString)
                 _LastDepositBill = Denomination
                 Select Case Denomination
-                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.OneDollar
+                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_1_DOLLAR
                         _TotalTransaction = _TotalTransaction + 100
                         depositAmount = DepositAmountEnum.OneDollar
                         Reject = False
-                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.TwoDollar
+                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_2_DOLLARS
                         _TotalTransaction = _TotalTransaction + 200
                         depositAmount = DepositAmountEnum.TwoDollar
                         Reject = False
-                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.FiveDollar
+                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_5_DOLLARS
                         _TotalTransaction = _TotalTransaction + 500
                         depositAmount = DepositAmountEnum.FiveDollar
                         Reject = False
-                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.TenDollar
+                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_10_DOLLARS
                         _TotalTransaction = _TotalTransaction + 1000
                         depositAmount = DepositAmountEnum.TenDollar
                         Reject = False
-                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.TwentyDollar
+                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_20_DOLLARS
                         _TotalTransaction = _TotalTransaction + 2000
                         depositAmount = DepositAmountEnum.TwentyDollar
                         Reject = False
-                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.FiftyDollar
+                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_50_DOLLARS
                         _TotalTransaction = _TotalTransaction + 5000
                         depositAmount = DepositAmountEnum.FiftyDollar
                         Reject = False
-                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.HundredDollar
+                    Case libBookingKiosk.MEIBillAcceptor.MEI_Denominations.MARS_100_DOLLARS
                         _TotalTransaction = _TotalTransaction + 10000
                         depositAmount = DepositAmountEnum.HundredDollar
                         Reject = False

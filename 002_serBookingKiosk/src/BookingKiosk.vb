@@ -161,7 +161,7 @@ Public Class BookingKiosk
             ' it. The acceptor event returns without waiting on the database.
             tmpHandler.BeginInvoke(item, ID, tmpEntityID, AddressOf EndDeposit, tmpHandler)
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error: " & ex.Message & " ; " & ex.ToString)
         End Try
     End Sub
     Private Sub EndDeposit(ByVal Result As IAsyncResult)
@@ -170,7 +170,7 @@ Public Class BookingKiosk
             ' EndInvoke rethrows any exception that escaped StartDeposit, and it is logged here.
             tmpHandler.EndInvoke(Result)
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error: " & ex.Message & " ; " & ex.ToString)
         End Try
     End Sub
     Shared ReadOnly _DepositLock As Object = New Object
@@ -186,7 +186,7 @@ Public Class BookingKiosk
             'Dont let depositstarts start in parralel
             Dim GlobalSettings As New libBookingKiosk.GlobalSettings
             Try
-                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "AddDeposit: " & Deposit.ToString)
+                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "AddDeposit: " & Deposit.ToString)
                 Dim credit As New libBookingKiosk.PendingCashLoad
 
                 Select Case Deposit
@@ -226,7 +226,7 @@ Public Class BookingKiosk
 
                 ' This only logs and does not return; the save below still runs.
                 If libBookingKiosk.GlobalSettings.Database Is Nothing Then
-                    libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "NO DATABASE")
+                    libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "NO DATABASE")
                 End If
 
                 libBookingKiosk.GlobalSettings.Database.DBSavePendingCashLoad(credit)
@@ -236,10 +236,10 @@ Public Class BookingKiosk
                 _CreditQueue.Enqueue(True)
 
                 libBookingKiosk.GlobalSettings.Journal.DeleteEntry(ItemGuid)
-                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "stacked " & Deposit.ToString)
+                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "stacked " & Deposit.ToString)
 
             Catch ex As Exception
-                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error: " & ex.Message & " ; " & ex.ToString)
+                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error: " & ex.Message & " ; " & ex.ToString)
             End Try
             ' This is set even when the save failed, because it sits outside the Try.
             _LastDepositAmount = Deposit
@@ -255,10 +255,10 @@ Public Class BookingKiosk
                 _EntityID = Value
                 ' The journal is also given the active entity.
                 libBookingKiosk.GlobalSettings.Journal.EntityId = _EntityID
-                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Inmate: " & _KioskInmateName)
+                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Inmate: " & _KioskInmateName)
 
             Catch ex As Exception
-                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error: " & ex.Message & " ; " & ex.ToString)
+                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error: " & ex.Message & " ; " & ex.ToString)
             End Try
         End Set
     End Property
@@ -323,7 +323,7 @@ Public Class BookingKiosk
             ' _Acceptors is created by timStartup_Elapsed. If startup is still retrying when the
             ' first 30-second tick fires, the service stops here.
             If _Acceptors Is Nothing Then
-                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Acceptors are null in acceptor monitor.  Stopping service.")
+                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Acceptors are null in acceptor monitor.  Stopping service.")
                 Me.Stop()
             Else
 
@@ -348,12 +348,12 @@ Public Class BookingKiosk
             ' The monitor ticks every 30 seconds, so 6 consecutive misses is 3 minutes. Each
             ' counter resets on any tick where its acceptor is enabled and found.
             If l = 6 Or m = 6 Then
-                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Acceptor monitor detected no acceptors for 3 minutes.  Shutting down service.")
+                libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Acceptor monitor detected no acceptors for 3 minutes.  Shutting down service.")
                 Me.Stop()
             End If
 
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Acceptor Monitor failed with error: " & ex.ToString())
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Acceptor Monitor failed with error: " & ex.ToString())
         End Try
     End Sub
 
@@ -364,14 +364,14 @@ Public Class BookingKiosk
         Try
             FoundbillAcceptor = _Acceptors.FoundBillAcceptor
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error getting bill acceptor state: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error getting bill acceptor state: " & ex.Message & " ; " & ex.ToString)
         End Try
     End Function
     Public Function FoundCoinAcceptor() As Boolean
         Try
             FoundCoinAcceptor = _Acceptors.FoundCoinAcceptor
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error getting coin acceptor state: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error getting coin acceptor state: " & ex.Message & " ; " & ex.ToString)
         End Try
     End Function
     Public Function IsNewCredit() As Boolean
@@ -418,7 +418,7 @@ Public Class BookingKiosk
             End If
 
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error Enabling Kiosk: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error Enabling Kiosk: " & ex.Message & " ; " & ex.ToString)
         End Try
     End Sub
 
@@ -431,7 +431,7 @@ Public Class BookingKiosk
                 _Running = False
             End If
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error Disabling Kiosk: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error Disabling Kiosk: " & ex.Message & " ; " & ex.ToString)
         End Try
     End Sub
 
@@ -439,7 +439,7 @@ Public Class BookingKiosk
         Try
             KioskRunning = _Running
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error getting running state: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error getting running state: " & ex.Message & " ; " & ex.ToString)
         End Try
     End Function
 
@@ -458,7 +458,7 @@ Public Class BookingKiosk
                 If _Running = True Then DisableKiosk()
             End If
         Catch ex As Exception
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Error: " & ex.Message & " ; " & ex.ToString)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Error: " & ex.Message & " ; " & ex.ToString)
         Finally
             timPoll.Enabled = True
         End Try
@@ -543,11 +543,11 @@ Public Class BookingKiosk
 
             'Initialize any components here, as a fatal error will restart this service
 
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "timTest status: " & timTest.Enabled)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "timTest status: " & timTest.Enabled)
 
         Catch ex As Exception
             Systemlog(ex.Message, EventLogEntryType.Error)
-            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, ex.Message)
+            libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, ex.Message)
 
             libBookingKiosk.GlobalSettings.UnInitializeDatabase()
             timStartup.Interval = 1000
@@ -572,10 +572,10 @@ Public Class BookingKiosk
                     ' CInt maps the journaled amount onto DepositAmountEnum, so the enum numbering
                     ' must not change while journal files exist.
                     Stacked(CInt(entry.Amount), New Guid(entry.Guid), entry.EntityID)
-                    libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "Recovered item " & entry.Guid & " from journal.")
+                    libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Recovered item " & entry.Guid & " from journal.")
                     RecoverQty += 1
                 Else
-                    libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.serBookingKiosk, "EntityID is null or empty.  Not attempting recovery. " & entry.Guid)
+                    libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "EntityID is null or empty.  Not attempting recovery. " & entry.Guid)
                 End If
             Next
         End If
