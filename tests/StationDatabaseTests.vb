@@ -1,0 +1,81 @@
+Imports libBookingKiosk
+
+''' <summary>
+''' The service's start, a session and the recovery of journalled deposits, on the test database.
+''' </summary>
+Public Class StationDatabaseTests
+
+    <Fact>
+    Public Sub StartsOnceThisMachinesStationRowIsThere()
+        Using kiosk As New KioskService(withStation:=False)
+            kiosk.Start(waitForSoap:=False)
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("Could not find station entry in stations table."), 30))
+            KioskService.AddStation()
+            Assert.True(KioskService.WaitFor(Function() kiosk.Soap("KioskServiceName") = "BookingKiosk", 30))
+            Assert.Equal("false", kiosk.Soap("KioskRunning"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SessionOpensAndClosesWithTheFrontEnd()
+        Using kiosk As New KioskService()
+            kiosk.Start()
+            kiosk.Soap("EnableKiosk", "EntityID", "A1001", "EntityName", "Alex Example", "MaxDeposit", "0")
+            Assert.Equal("false", kiosk.Soap("KioskRunning"))
+            Assert.Contains("Error Enabling Kiosk", kiosk.Log())
+
+            kiosk.Soap("EnableKiosk", "EntityID", CStr(KioskService.Entity), "EntityName", "Alex Example", "MaxDeposit", "0")
+            Assert.Equal("true", kiosk.Soap("KioskRunning"))
+            Assert.Equal(1, KioskService.Loads("add_date = '1900-01-01' AND item_guid = 'aaaaaaaa-aaaa-aaaa-aaaa-aaaaaaaaaaaa' AND cash_drawer_id = 7 AND station_id = 1 AND NOT processed"))
+            Assert.Equal("true", kiosk.Soap("IsNewCredit"))
+            Assert.Equal("false", kiosk.Soap("IsNewCredit"))
+            kiosk.Soap("DisableKiosk")
+            Assert.Equal("false", kiosk.Soap("KioskRunning"))
+
+            kiosk.Soap("EnableKiosk", "EntityID", CStr(KioskService.Entity), "EntityName", "Alex Example", "MaxDeposit", "0")
+            Assert.Equal("true", kiosk.Soap("KioskRunning"))
+            kiosk.StopFrontEnd()
+            Assert.True(KioskService.WaitFor(Function() kiosk.Soap("KioskRunning") = "false", 10))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The recovery timer runs a minute after the start.
+    ''' </summary>
+    <Fact>
+    Public Sub RecoveryBooksJournalsOfKnownPeopleOnly()
+        Using kiosk As New KioskService()
+            Dim journal As New BookingJournal(kiosk.Folder & Path.DirectorySeparatorChar)
+            journal.EntityId = CStr(KioskService.Entity)
+            journal.AddEntry(serBookingKiosk.BookingKiosk.DepositAmountEnum.TwentyDollar, Guid.NewGuid.ToString)
+            journal.EntityId = "999"
+            Dim unknown As String = Guid.NewGuid.ToString
+            journal.AddEntry(serBookingKiosk.BookingKiosk.DepositAmountEnum.FiveDollar, unknown)
+            kiosk.Start()
+
+            Assert.True(KioskService.WaitFor(Function() KioskService.Loads("qty20 = 1") = 1, 90))
+            Assert.True(KioskService.WaitFor(Function() kiosk.Journals().Length = 1, 10))
+            Assert.EndsWith(unknown & ".jrn.bad", kiosk.Journals()(0))
+            Assert.Equal(0L, CLng(KioskService.Execute("SELECT count(*) FROM pending_cash_loads WHERE entity_id = 999")))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A journal that cannot be checked because the database is down stays for a later try.
+    ''' </summary>
+    <Fact>
+    Public Sub JournalStaysWhileTheDatabaseIsDown()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "kiosk-journal-" & Guid.NewGuid.ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(folder)
+        GlobalSettings.Log = New BookingLog(folder)
+        GlobalSettings.Database = New Database("Host=localhost;Port=1;Username=kiosk;Password=kiosk;Database=none;Timeout=2")
+        Dim journal As New BookingJournal(folder)
+        journal.EntityId = CStr(KioskService.Entity)
+        journal.AddEntry(serBookingKiosk.BookingKiosk.DepositAmountEnum.TenDollar, Guid.NewGuid.ToString)
+
+        Dim entry As BookingJournal.Entry = journal.ReadEntry(journal.GetFiles()(0))
+        Assert.Null(entry.EntityID)
+        Assert.Single(journal.GetFiles())
+    End Sub
+
+End Class
