@@ -45,7 +45,7 @@ Public Class StationDatabaseTests
     <Fact>
     Public Sub RecoveryBooksJournalsOfKnownPeopleOnly()
         Using kiosk As New KioskService()
-            Dim journal As New BookingJournal(kiosk.Folder & Path.DirectorySeparatorChar)
+            Dim journal As New BookingJournal(kiosk.Folder)
             journal.EntityId = CStr(KioskService.Entity)
             journal.AddEntry(serBookingKiosk.BookingKiosk.DepositAmountEnum.TwentyDollar, Guid.NewGuid.ToString)
             journal.EntityId = "999"

@@ -32,9 +32,8 @@ Public Class BookingJournal
 
     Public Sub New(ByVal Path As String)
         Try
-            ' No separator is inserted, so Path must end with one. "C:\Kiosk\" gives
-            ' "C:\Kiosk\KioskJournal".
-            _Path = Path & "KioskJournal"
+            ' "C:\Kiosk\" and "C:\Kiosk" both give "C:\Kiosk\KioskJournal".
+            _Path = IO.Path.Combine(Path, "KioskJournal")
             CheckPath()
         Catch ex As Exception
             GlobalSettings.Log.AddEntry(BookingLog.LogSource.BookingService, "Error creating/opening Journal file: " & ex.ToString)
