@@ -3,16 +3,9 @@
 ' acceptor stand-in (see Hid.vb), and it registers for no device notifications.
 Option Strict On
 
-Imports System.Runtime.InteropServices
-
 Namespace libBookingKiosk
 
     Public Class DeviceManagement
-
-        ' WM_DEVICECHANGE broadcast: the device type is at offset 4, and for a device interface
-        ' (type 5) the device's path name follows the header and class GUID, at offset 28.
-        Private Const DeviceTypeInterface As Integer = 5
-        Private Const NameOffset As Integer = 28
 
         ''' <summary>
         ''' Lists the paths of the devices of the interface class: the HW200 while it is present and
@@ -25,13 +18,10 @@ Namespace libBookingKiosk
         End Function
 
         ''' <summary>
-        ''' True when the device change message names the device path. The stand-in device sends
-        ''' no such messages itself.
+        ''' The stand-in device sends no device change messages, so none names it.
         ''' </summary>
         Public Function DeviceNameMatch(ByVal m As System.Windows.Forms.Message, ByVal mydevicePathName As String) As Boolean
-            If Marshal.ReadInt32(m.LParam, 4) <> DeviceTypeInterface Then Return False
-            Dim name As String = Marshal.PtrToStringUni(New IntPtr(m.LParam.ToInt64 + NameOffset))
-            Return String.Compare(name, mydevicePathName, True) = 0
+            Return False
         End Function
 
         ''' <summary>

@@ -10,17 +10,6 @@ Public Class CoinAcceptorTests
         Return New Dictionary(Of String, String) From {{"KioskCoinEnable", "True"}, {"CoinEnable", "True"}, {"KioskCoinType", type}}
     End Function
 
-    Private Shared Sub OpenSession(ByVal kiosk As KioskService)
-        kiosk.Soap("EnableKiosk", "EntityID", CStr(KioskService.Entity), "EntityName", "Alex Example", "MaxDeposit", "0")
-        Assert.Equal("true", kiosk.Soap("IsNewCredit"))
-    End Sub
-
-    Private Shared Sub AssertBooked(ByVal kiosk As KioskService, ByVal condition As String)
-        Assert.True(KioskService.WaitFor(Function() KioskService.Loads(condition) = 1, 15), condition)
-        Assert.True(KioskService.WaitFor(Function() kiosk.Journals().Length = 0, 5))
-        Assert.Equal("true", kiosk.Soap("IsNewCredit"))
-    End Sub
-
     <Fact>
     Public Sub HiiCoinBooksAQuarter()
         Using kiosk As New KioskService(CoinType("1"))
@@ -29,9 +18,9 @@ Public Class CoinAcceptorTests
             Assert.Equal("false", kiosk.Soap("FoundCoinAcceptor"))
             kiosk.Plug("hii")
             Assert.True(KioskService.WaitFor(Function() kiosk.Soap("FoundCoinAcceptor") = "true", 10))
-            OpenSession(kiosk)
+            kiosk.OpenSession(0)
             kiosk.Put("hii", "6")
-            AssertBooked(kiosk, "qty25_cent = 1")
+            kiosk.AssertBooked("qty25_cent = 1")
 
             kiosk.Soap("DisableKiosk")
             kiosk.Put("hii", "6")
@@ -45,10 +34,10 @@ Public Class CoinAcceptorTests
         Using kiosk As New KioskService(CoinType("0"))
             kiosk.Plug("hw200")
             kiosk.Start()
-            OpenSession(kiosk)
+            kiosk.OpenSession(0)
             Thread.Sleep(1000)
             kiosk.Put("hw200", "2")
-            AssertBooked(kiosk, "qty10_cent = 1")
+            kiosk.AssertBooked("qty10_cent = 1")
 
             kiosk.Soap("DisableKiosk")
             Thread.Sleep(1000)

@@ -117,6 +117,30 @@ Public Class KioskService
         Assert.True(WaitFor(Function() File.Exists("/dev/ttyUSB0") AndAlso File.Exists("/dev/ttyUSB1"), 30), "no serial stand-ins")
     End Sub
 
+    ''' <summary>
+    ''' Opens a session for Entity over SOAP; IsNewCredit tells of it once.
+    ''' </summary>
+    Public Sub OpenSession(ByVal maxDeposit As Integer)
+        Soap("EnableKiosk", "EntityID", CStr(Entity), "EntityName", "Alex Example", "MaxDeposit", CStr(maxDeposit))
+        Assert.Equal("true", Soap("IsNewCredit"))
+    End Sub
+
+    ''' <summary>
+    ''' Whether the number of pending cash loads holding the condition reaches count in time.
+    ''' </summary>
+    Public Shared Function Booked(ByVal condition As String, ByVal count As Integer) As Boolean
+        Return WaitFor(Function() Loads(condition) = count, 15)
+    End Function
+
+    ''' <summary>
+    ''' One item booked: its row is there, its journal file is gone and IsNewCredit tells of it.
+    ''' </summary>
+    Public Sub AssertBooked(ByVal condition As String)
+        Assert.True(Booked(condition, 1), condition)
+        Assert.True(WaitFor(Function() Journals().Length = 0, 5))
+        Assert.Equal("true", Soap("IsNewCredit"))
+    End Sub
+
     Public Sub StopFrontEnd()
         _FrontEnd.Kill()
         _FrontEnd.WaitForExit()
