@@ -78,4 +78,29 @@ Public Class StationDatabaseTests
         Assert.Single(journal.GetFiles())
     End Sub
 
+    <Fact>
+    Public Sub StationConfigWithoutSettingsSaysSo()
+        ' The tests' own configuration file holds no database settings.
+        Dim ex As Exception = Assert.Throws(Of Exception)(Sub() Call New StationConfig().DBFind())
+        Assert.StartsWith("No database settings for this station", ex.Message)
+    End Sub
+
+    ''' <summary>
+    ''' While cached a value read stays; with the cache off, as GlobalSettings sets it, a changed
+    ''' setting is read at once; a missing one throws, naming it.
+    ''' </summary>
+    <Fact>
+    Public Sub RegistryReadsChangesUnlessCached()
+        Using New KioskService()
+            Dim registry As New Registry(New Database(KioskService.ConnectString), 1, 1, 1, 0)
+            Assert.Equal("7", registry("KioskCashDrawer"))
+            registry("KioskCashDrawer") = "8"
+            KioskService.Execute("UPDATE registry SET value = '9' WHERE name = 'KioskCashDrawer'")
+            Assert.Equal("8", registry("KioskCashDrawer"))
+            registry.CacheEnabled = False
+            Assert.Equal("9", registry("KioskCashDrawer"))
+            Assert.Contains("NoSuchSetting", Assert.Throws(Of Exception)(Function() registry("NoSuchSetting")).Message)
+        End Using
+    End Sub
+
 End Class
