@@ -167,6 +167,7 @@ Public Class KioskService
             Process.Start("kill", "-TERM -- -" & _SerialDevices.Id).WaitForExit()
             _SerialDevices.WaitForExit(10000)
         End If
+        Directory.Delete(Folder, True)
     End Sub
 
     ''' <summary>
