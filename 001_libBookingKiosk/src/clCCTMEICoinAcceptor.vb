@@ -80,7 +80,9 @@ Public Class clCCTMEICoinAcceptor
             _Running = True
         End SyncLock
         AddLog("Init on " & port.PortName)
-        _PollTimer.Start()
+        ' The first poll, at once, takes the event counter's starting value, so a coin put in as
+        ' soon as the acceptor is enabled counts.
+        PollTimerTick(Nothing, Nothing)
     End Sub
 
     ''' <summary>True from Init while polling; False after Close or a failure.</summary>
