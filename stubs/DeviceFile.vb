@@ -14,6 +14,8 @@ Namespace KioskDevices
             Dim folder As String = Environment.GetEnvironmentVariable("KIOSK_DEVICES")
             If String.IsNullOrEmpty(folder) Then folder = Path.Combine(Path.GetTempPath(), "kiosk-devices")
             _Path = Path.Combine(folder, name)
+            ' Lines already there were put in before this stand-in ran (an earlier run's): not items.
+            If Present Then _Offset = New FileInfo(_Path).Length
         End Sub
 
         Public ReadOnly Property Present() As Boolean

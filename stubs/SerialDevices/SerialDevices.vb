@@ -5,7 +5,10 @@
 ' as /dev/ttyUSB*; stubs/serial-devices.sh sets this up.
 ' Items come from the folder KIOSK_DEVICES: the file "bill" (dollar values) and the file "cctalk"
 ' (ccTalk coin ids). A device answers only while its file exists.
-' Usage: mono SerialDevices.exe BILL_PORT CCTALK_PORT   (runs until killed; logs one line per change)
+' While the host talks to a device (a well-formed host message within the last 3 seconds), the line's
+' near-end link is renamed aside, so no other open finds it: an open serial port cannot be opened
+' again on Windows, and the service's probes rely on that.
+' Usage: mono SerialDevices.exe BILL_PORT CCTALK_PORT BILL_LINK CCTALK_LINK   (runs until killed)
 Imports System.Diagnostics
 Imports System.IO.Ports
 Imports System.Threading
@@ -17,12 +20,12 @@ Namespace SerialDevices
         Private ReadOnly _LogLock As New Object
 
         Sub Main(ByVal args As String())
-            If args.Length <> 2 Then
-                Console.Error.WriteLine("usage: mono SerialDevices.exe BILL_PORT CCTALK_PORT")
+            If args.Length <> 4 Then
+                Console.Error.WriteLine("usage: mono SerialDevices.exe BILL_PORT CCTALK_PORT BILL_LINK CCTALK_LINK")
                 Environment.Exit(2)
             End If
-            Dim bill As New MeiBillAcceptor(args(0))
-            Dim coin As New CcTalkCoinAcceptor(args(1))
+            Dim bill As New MeiBillAcceptor(args(0), args(2))
+            Dim coin As New CcTalkCoinAcceptor(args(1), args(3))
             bill.Start()
             coin.Start()
             Thread.Sleep(Timeout.Infinite)
@@ -44,18 +47,25 @@ Namespace SerialDevices
         Private Const ReadTimeoutMs As Integer = 10
         Private Const GapMs As Long = 40
         Private Const FilePollMs As Long = 50
+        Private Const HeldMs As Long = 3000
 
         Protected ReadOnly Name As String
         Protected ReadOnly Input As New List(Of Byte)
         Private ReadOnly _PortName As String
+        Private ReadOnly _Link As String
+        Private ReadOnly _HeldLink As String
+        Private _Held As Boolean = False
+        Private _LastHostMessage As Long
         Private ReadOnly _File As DeviceFile
         Private _Port As SerialPort
         Private _Present As Boolean = False
         Private ReadOnly _Clock As Stopwatch = Stopwatch.StartNew()
 
-        Protected Sub New(ByVal name As String, ByVal fileName As String, ByVal portName As String)
+        Protected Sub New(ByVal name As String, ByVal fileName As String, ByVal portName As String, ByVal link As String)
             Me.Name = name
             _PortName = portName
+            _Link = link
+            _HeldLink = IO.Path.Combine(IO.Path.GetDirectoryName(link), "held-" & IO.Path.GetFileName(link))
             _File = New DeviceFile(fileName)
         End Sub
 
@@ -84,6 +94,25 @@ Namespace SerialDevices
 
         Protected Sub Log(ByVal text As String)
             Program.Log(Name, text)
+        End Sub
+
+        ''' <summary>
+        ''' A well-formed host message came while the device is present: the host holds the line, so
+        ''' its link is withdrawn before the answer, and comes back once the host has been silent.
+        ''' </summary>
+        Protected Sub HostSpoke()
+            _LastHostMessage = _Clock.ElapsedMilliseconds
+            If Not _Held Then MoveLink(_Link, _HeldLink, True)
+        End Sub
+
+        Private Sub MoveLink(ByVal source As String, ByVal destination As String, ByVal held As Boolean)
+            Try
+                IO.File.Move(source, destination)
+                Log(If(held, "held by the host: " & _Link & " withdrawn", "host silent: " & _Link & " back"))
+            Catch ex As Exception
+                Log("link " & source & ": " & ex.Message)
+            End Try
+            _Held = held
         End Sub
 
         Private Sub Run()
@@ -117,6 +146,7 @@ Namespace SerialDevices
                         Next
                         Received()
                     End If
+                    If _Held AndAlso now - _LastHostMessage > HeldMs Then MoveLink(_HeldLink, _Link, False)
                     If now - lastPoll >= FilePollMs Then
                         lastPoll = now
                         PollFile()
@@ -172,13 +202,18 @@ Namespace SerialDevices
         End Enum
 
         Private Shared ReadOnly BillValues As Integer() = {1, 2, 5, 10, 20, 50, 100}
+        ''' <summary>
+        ''' A byte takes about a millisecond on a 9600 baud line, so the reply is sent once the host's
+        ''' message and the reply (19 bytes) would have crossed it; a pty has no such delay.
+        ''' </summary>
+        Private Const WireMs As Integer = 20
         Private ReadOnly _Bills As New Queue(Of Integer)
         Private _State As BillState = BillState.Idling
         Private _Bill As Integer
         Private _EnableBits As Integer = -1
 
-        Public Sub New(ByVal portName As String)
-            MyBase.New("bill", "bill", portName)
+        Public Sub New(ByVal portName As String, ByVal link As String)
+            MyBase.New("bill", "bill", portName, link)
         End Sub
 
         Protected Overrides Sub PowerUp()
@@ -207,7 +242,10 @@ Namespace SerialDevices
                     Continue Do
                 End If
                 Input.RemoveRange(0, 8)
-                If Present Then Answer(msg)
+                If Present Then
+                    HostSpoke()
+                    Answer(msg)
+                End If
             Loop
         End Sub
 
@@ -250,6 +288,7 @@ Namespace SerialDevices
             For i As Integer = 1 To 8
                 reply(10) = reply(10) Xor reply(i)
             Next
+            Thread.Sleep(WireMs)
             Send(reply)
         End Sub
 
@@ -278,8 +317,8 @@ Namespace SerialDevices
         Private _Accepting As Boolean
         Private _InhibitBits As Integer
 
-        Public Sub New(ByVal portName As String)
-            MyBase.New("cctalk", "cctalk", portName)
+        Public Sub New(ByVal portName As String, ByVal link As String)
+            MyBase.New("cctalk", "cctalk", portName, link)
             PowerUp()
         End Sub
 
@@ -345,7 +384,10 @@ Namespace SerialDevices
             Input.RemoveRange(0, length)
             If Not Present Then Return
             Dim output As New List(Of Byte)(frame)
-            If good AndAlso frame(0) = MyAddress Then output.AddRange(Reply(frame))
+            If good AndAlso frame(0) = MyAddress Then
+                HostSpoke()
+                output.AddRange(Reply(frame))
+            End If
             Send(output.ToArray())
         End Sub
 
