@@ -3,6 +3,7 @@
 # PostgreSQL with the schema and the rows a start needs (a site, this machine's station, the
 # SiteOptions settings, a few people to book to), the front end's stand-in (a process named
 # Lockdown), the serial device stand-ins, then the service under mono-service in the foreground.
+# The bill device and the coin type's device are present from the start (their files made if missing).
 # Ctrl-C or TERM stops the service (OnStop runs) and the stand-ins with it.
 # Settings: KIOSK_PORT (8090), KIOSK_COIN_TYPE (2 ccTalk, 1 MEI HII, 0 HW200),
 # KIOSK_DEVICES (/tmp/kiosk-devices, the stand-in devices' files), KIOSK_RUN (/tmp/kiosk-run).
@@ -14,6 +15,10 @@ export KIOSK_DEVICES=${KIOSK_DEVICES:-/tmp/kiosk-devices}
 run=${KIOSK_RUN:-/tmp/kiosk-run}
 bin=$here/../002_serBookingKiosk/src/bin/Debug/net48
 mkdir -p "$KIOSK_DEVICES" "$run"
+coin_devices=(hw200 hii cctalk)
+for device in bill "${coin_devices[$coin]}"; do
+    [ -e "$KIOSK_DEVICES/$device" ] || : > "$KIOSK_DEVICES/$device"
+done
 dotnet build "$here/../BookingKiosk.sln" -nologo -v q >/dev/null
 bash "$here/database.sh" bookingkiosk
 PGPASSWORD=kiosk psql -qX -v ON_ERROR_STOP=1 -h localhost -U kiosk -d bookingkiosk \
@@ -40,7 +45,8 @@ rm -f "$bin/service.lock"
 setsid bash "$here/service.sh" "$bin" &
 service=$!
 stop() { [ -s "$bin/service.lock" ] && kill "$(cat "$bin/service.lock")" 2>/dev/null; wait $service; }
-trap 'stop; kill $frontend; kill -- -$devices 2>/dev/null; exit 0' INT TERM
+finish() { set +e; kill $frontend; kill -- -$devices; } 2>/dev/null
+trap finish EXIT
+trap 'stop; exit 0' INT TERM
 echo "Booking kiosk service on http://localhost:$port/BookingKiosk (log in $bin); Ctrl-C stops it."
 wait $service
-kill $frontend; kill -- -$devices 2>/dev/null
