@@ -7,17 +7,25 @@ Imports libBookingKiosk
 Public Class SerialDeviceTests
 
     Private Shared ReadOnly Bills As New Dictionary(Of String, String) From {{"KioskBillAcceptorEnable", "True"}, {"ATMBillAcceptorEnable", "True"}}
+    Private Shared ReadOnly Coins As New Dictionary(Of String, String) From {{"KioskCoinEnable", "True"}, {"CoinEnable", "True"}, {"KioskCoinType", "2"}}
+    Private Shared ReadOnly Both As Dictionary(Of String, String) = Bills.Concat(Coins).ToDictionary(Function(s) s.Key, Function(s) s.Value)
+    Private Shared ReadOnly Quarter As String = CStr(CInt(clCCTData.CCTMEICoins.Quarter))
 
     ''' <summary>
-    ''' Starts the service with the device present, and waits until it is found.
+    ''' Starts the service with the devices present, and waits until each is found.
     ''' </summary>
-    Private Shared Function StartWith(ByVal settings As Dictionary(Of String, String), ByVal device As String, ByVal found As String) As KioskService
+    Private Shared Function StartWith(ByVal settings As Dictionary(Of String, String), ByVal ParamArray devices() As String) As KioskService
         Dim kiosk As New KioskService(settings)
         Try
             kiosk.StartSerialDevices()
-            kiosk.Plug(device)
+            For Each device As String In devices
+                kiosk.Plug(device)
+            Next
             kiosk.Start()
-            Assert.True(KioskService.WaitFor(Function() kiosk.Soap(found) = "true", 15), found)
+            For Each device As String In devices
+                Dim found As String = If(device = "bill", "FoundBillAcceptor", "FoundCoinAcceptor")
+                Assert.True(KioskService.WaitFor(Function() kiosk.Soap(found) = "true", 15), found)
+            Next
         Catch
             kiosk.Dispose()
             Throw
@@ -25,18 +33,37 @@ Public Class SerialDeviceTests
         Return kiosk
     End Function
 
+    ''' <summary>
+    ''' Each acceptor keeps the line it holds: the coin probe never takes the bill acceptor's.
+    ''' </summary>
     <Fact>
-    Public Sub BillDepositBooksATwenty()
-        Using kiosk As KioskService = StartWith(Bills, "bill", "FoundBillAcceptor")
+    Public Sub BillAndCoinAcceptorsOnTheirOwnLinesBookATwentyAndAQuarter()
+        Using kiosk As KioskService = StartWith(Both, "bill", "cctalk")
             kiosk.OpenSession(0)
             kiosk.Put("bill", "20")
+            kiosk.Put("cctalk", Quarter)
             kiosk.AssertBooked("qty20 = 1")
+            Assert.True(KioskService.Booked("qty25_cent = 1", 1))
+            Assert.Contains("CoinAcceptor: Init on /dev/ttyUSB1", kiosk.Log())
+            Assert.DoesNotContain("CoinAcceptor: Init on /dev/ttyUSB0", kiosk.Log())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CoinsAreBookedWhileTheLostBillAcceptorIsProbedFor()
+        Using kiosk As KioskService = StartWith(Both, "bill", "cctalk")
+            kiosk.OpenSession(0)
+            File.Delete(Path.Combine(kiosk.Devices, "bill"))
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("Bill Acceptor Failed!"), 30))
+            Thread.Sleep(3000)
+            kiosk.Put("cctalk", Quarter)
+            Assert.True(KioskService.Booked("qty25_cent = 1", 1))
         End Using
     End Sub
 
     <Fact>
     Public Sub DepositCapRefusesBillsPastIt()
-        Using kiosk As KioskService = StartWith(Bills, "bill", "FoundBillAcceptor")
+        Using kiosk As KioskService = StartWith(Bills, "bill")
             kiosk.OpenSession(2500)
             kiosk.Put("bill", "10")
             Assert.True(KioskService.Booked("qty10 = 1", 1))
@@ -51,15 +78,13 @@ Public Class SerialDeviceTests
 
     <Fact>
     Public Sub CcTalkCoinBooksAQuarter()
-        Dim settings As New Dictionary(Of String, String) From {{"KioskCoinEnable", "True"}, {"CoinEnable", "True"}, {"KioskCoinType", "2"}}
-        Dim quarter As String = CStr(CInt(clCCTData.CCTMEICoins.Quarter))
-        Using kiosk As KioskService = StartWith(settings, "cctalk", "FoundCoinAcceptor")
+        Using kiosk As KioskService = StartWith(Coins, "cctalk")
             kiosk.OpenSession(0)
-            kiosk.Put("cctalk", quarter)
+            kiosk.Put("cctalk", Quarter)
             Assert.True(KioskService.Booked("qty25_cent = 1", 1))
 
             kiosk.Soap("DisableKiosk")
-            kiosk.Put("cctalk", quarter)
+            kiosk.Put("cctalk", Quarter)
             Thread.Sleep(2000)
             Assert.Equal(1, KioskService.Loads("qty25_cent = 1"))
         End Using
@@ -67,7 +92,7 @@ Public Class SerialDeviceTests
 
     <Fact>
     Public Sub BillAcceptorIsFoundAgainAfterItWasLost()
-        Using kiosk As KioskService = StartWith(Bills, "bill", "FoundBillAcceptor")
+        Using kiosk As KioskService = StartWith(Bills, "bill")
             File.Delete(Path.Combine(kiosk.Devices, "bill"))
             Assert.True(KioskService.WaitFor(Function() kiosk.Soap("FoundBillAcceptor") = "false", 30))
             Assert.Contains("Bill Acceptor Failed!", kiosk.Log())
@@ -81,7 +106,7 @@ Public Class SerialDeviceTests
 
     <Fact>
     Public Sub StopDisablesTheBillAcceptorAndClosesItsPort()
-        Using kiosk As KioskService = StartWith(Bills, "bill", "FoundBillAcceptor")
+        Using kiosk As KioskService = StartWith(Bills, "bill")
             kiosk.OpenSession(0)
             Assert.True(kiosk.StopService())
             Dim log As String = kiosk.Log()

@@ -40,6 +40,22 @@ Public Class StationDatabaseTests
     End Sub
 
     ''' <summary>
+    ''' The acceptor monitor ticks every 30 seconds; six in a row with an enabled acceptor not found
+    ''' stop the service.
+    ''' </summary>
+    <Fact>
+    Public Sub AcceptorMonitorStopsTheServiceAfterThreeMinutesWithoutAcceptors()
+        Using kiosk As New KioskService(New Dictionary(Of String, String) From {{"KioskBillAcceptorEnable", "True"}, {"ATMBillAcceptorEnable", "True"}})
+            kiosk.Start()
+            Assert.True(KioskService.WaitFor(Function()
+                                                 Dim log As String = kiosk.Log()
+                                                 Dim monitor As Integer = log.IndexOf("Acceptor monitor detected no acceptors for 3 minutes.  Shutting down service.")
+                                                 Return monitor >= 0 AndAlso log.IndexOf("Acceptors: Shutdown", monitor) > 0
+                                             End Function, 240))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The recovery timer runs a minute after the start.
     ''' </summary>
     <Fact>
