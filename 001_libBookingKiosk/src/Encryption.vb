@@ -31,7 +31,7 @@ Public Class Encryption
 
         Catch exi As Exception
 
-            Encrypt = exi.Message
+            Throw
 
         End Try
 
@@ -68,7 +68,7 @@ Public Class Encryption
 
         Catch exi As Exception
 
-            Decrypt = exi.Message
+            Throw
 
         End Try
 
