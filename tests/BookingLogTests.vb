@@ -37,6 +37,25 @@ Public Class BookingLogTests
         Assert.Equal(line, File.ReadAllText(Path.ChangeExtension(today, ".bak")))
     End Sub
 
+    ''' <summary>
+    ''' Entries logged from several threads at once each stand whole on a line of their own.
+    ''' </summary>
+    <Fact>
+    Public Sub EntriesLoggedAtOnceStayWhole()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "kiosk-log-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim log As New BookingLog(folder)
+        Threading.Tasks.Parallel.For(0, 8, Sub(t)
+                                               For i As Integer = 1 To 500
+                                                   log.AddEntry(BookingLog.LogSource.Acceptors, "thread " & t & " entry " & i)
+                                               Next
+                                           End Sub)
+        Dim lines() As String = ReadShared(Path.Combine(folder, "Kiosk" & Date.Now.ToString("yyyy-MM-dd") & ".log")).Split(ControlChars.Lf)
+        Assert.Equal(4001, lines.Length)
+        Assert.All(lines.Take(4000), Sub(l) Assert.Matches("^\d\d:\d\d:\d\d\.\d\d\d \| Acceptors: thread \d entry \d+\r?$", l))
+        Directory.Delete(folder, True)
+    End Sub
+
     Private Shared Function ReadShared(ByVal file As String) As String
         Using reader As New StreamReader(New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Return reader.ReadToEnd

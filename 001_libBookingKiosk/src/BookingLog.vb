@@ -84,15 +84,18 @@ Public Class BookingLog
         End Try
 
         Try
-            ' This writer is never closed, because closing it would also close _LogFile. Flushing
-            ' both puts the line on disk at once.
-            Dim LF As New StreamWriter(_LogFile)
-            ' "hh" is the 12-hour hour, and no AM/PM marker is written.
-            Dim Text As String = Date.Now.ToString("hh:mm:ss.fff") & " | " & source.ToString & ": " & message
-            Debug.WriteLine(Text)
-            LF.WriteLine(Text)
-            LF.Flush()
-            _LogFile.Flush()
+            ' One entry is written at a time, on the stream of the day.
+            SyncLock _Lock
+                ' This writer is never closed, because closing it would also close _LogFile.
+                ' Flushing both puts the line on disk at once.
+                Dim LF As New StreamWriter(_LogFile)
+                ' "HH" is the 24-hour hour.
+                Dim Text As String = Date.Now.ToString("HH:mm:ss.fff") & " | " & source.ToString & ": " & message
+                Debug.WriteLine(Text)
+                LF.WriteLine(Text)
+                LF.Flush()
+                _LogFile.Flush()
+            End SyncLock
         Catch ex As Exception
             WindowsEventLog("Error writing to log file: " & ex.Message)
         End Try
