@@ -65,21 +65,20 @@ Public Class hii
 
         nError = HII_Open(nPort, bSrcNode, 4)
         If (nError = 0) Then
+            _HII_open = True
 
             'Install the Address of the Payment Procedure
             nError = HII_InstallPaymentAcceptedProc(PaymentPointer)
 
-            nError = HII_OperatingMode(bDestNode, 142)
+            If nError = 0 Then nError = HII_OperatingMode(bDestNode, 142)
 
-            ' This disables the acceptor, and it throws on failure before _HII_open is set, so the
-            ' connection is not marked open.
+            ' This disables the acceptor, and it throws on failure. The connection is already marked
+            ' open, so close and Term still close it.
             Enabled = False
 
             HII_InstallPaymentRejectedProc(RejectPointer)
             HII_InstallFraudAttemptProc(FraudPointer)
             HII_InstallFlightDeckStatusProc(FlightDeckPointer)
-
-            _HII_open = True
         End If
 
         If nError <> 0 Then
@@ -103,9 +102,12 @@ Public Class hii
     End Sub
 
     Public Function Term() As UInteger
-        ' If close throws, HII_Terminate is not reached.
-        If _HII_open Then close()
-        Return HII_Terminate()
+        ' HII_Terminate is reached even when close throws.
+        Try
+            If _HII_open Then close()
+        Finally
+            Term = HII_Terminate()
+        End Try
     End Function
 
     ''' <summary>
