@@ -44,6 +44,11 @@ Public Class CoinAcceptorTests
             kiosk.Put("hw200", "2")
             Thread.Sleep(2000)
             Assert.Equal(1, KioskService.Loads("qty10_cent = 1"))
+            ' A report that could not be sent is not waited for.
+            File.Delete(Path.Combine(kiosk.Devices, "hw200"))
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("Bad Send"), 10))
+            Thread.Sleep(1000)
+            Assert.DoesNotContain("Bad Receve", kiosk.Log())
             ' OnStop waits in Acceptors.Shutdown until the coin acceptor has stopped.
             Assert.True(kiosk.StopService())
             Assert.Contains("Acceptors: Shutdown", kiosk.Log())

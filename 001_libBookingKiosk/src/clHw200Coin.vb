@@ -19,6 +19,7 @@ Public Class clHw200Coin
     Private _PollTimer As System.Timers.Timer = New System.Timers.Timer
     Private _ShutDownTimer As System.Timers.Timer = New System.Timers.Timer
     Private _ShutDownCount As Integer = 0
+    Private _PendingReads As Integer = 0
     Private _lock As New System.Threading.Mutex
 
     Private DeviceNotificationHandle As IntPtr
@@ -69,6 +70,9 @@ Public Class clHw200Coin
                 ' Device removal
                 If MyDeviceManagement.DeviceNameMatch(m, MyDevicePathName) Then
                     ' The next poll will search for the device again.
+                    FileIOApiDeclarations.CloseHandle(HIDHandle)
+                    FileIOApiDeclarations.CloseHandle(ReadHandle)
+                    FileIOApiDeclarations.CloseHandle(WriteHandle)
                     MyDeviceDetected = False
                 End If
             End If
@@ -248,10 +252,13 @@ Public Class clHw200Coin
                     End If
                 Else
                     _Log.AddEntry(BookingLog.LogSource.CoinAcceptor, "Bad Send")
-                    ' Clearing MyDeviceDetected makes the next poll call FindTheHid again.
+                    ' Clearing MyDeviceDetected makes the next poll call FindTheHid again. No reply
+                    ' is read for a report that was not sent.
+                    FileIOApiDeclarations.CloseHandle(HIDHandle)
                     FileIOApiDeclarations.CloseHandle(WriteHandle)
                     FileIOApiDeclarations.CloseHandle(ReadHandle)
                     MyDeviceDetected = False
+                    Exit Sub
                 End If
 
                 Success = False
@@ -263,7 +270,9 @@ Public Class clHw200Coin
 
                 ' The read runs on a thread-pool thread, and GetInputReportData handles the reply
                 ' there. It can finish after the poll has released the mutex, so it may overlap
-                ' the next poll or the shutdown loop.
+                ' the next poll. Shutdown waits for every read counted here before it closes the
+                ' handles.
+                System.Threading.Interlocked.Increment(_PendingReads)
                 ar = MyReadInputReportDelegate.BeginInvoke(ReadHandle, HIDHandle, WriteHandle, MyDeviceDetected, InputReportBuffer, Success, New AsyncCallback(AddressOf GetInputReportData), MyReadInputReportDelegate)
             End If
         Catch ex As Exception
@@ -335,6 +344,7 @@ Public Class clHw200Coin
                 End If
             Else
                 _Log.AddEntry(BookingLog.LogSource.CoinAcceptor, "Bad Receve")
+                FileIOApiDeclarations.CloseHandle(HIDHandle)
                 FileIOApiDeclarations.CloseHandle(WriteHandle)
                 FileIOApiDeclarations.CloseHandle(ReadHandle)
                 MyDeviceDetected = False
@@ -344,16 +354,19 @@ Public Class clHw200Coin
             ' Errors in the reply handler go to the Windows Application event log under the source
             ' "Booking kiosk".
             EventLog.WriteEntry("Booking kiosk", "Coin Aceptor Error" & vbCrLf & ex.Message & vbCrLf & ex.ToString, EventLogEntryType.Error)
+        Finally
+            System.Threading.Interlocked.Decrement(_PendingReads)
         End Try
     End Sub
 
     ''' <summary>
-    ''' Returns at once. Shutdown runs about 100 ms later on a timer thread, and CoinAcceptorRunning
-    ''' turns False when the handles are closed.
+    ''' Returns at once. Shutdown runs once, about 100 ms later on a timer thread, and
+    ''' CoinAcceptorRunning turns False when the handles are closed.
     ''' </summary>
     Public Sub close()
         Try
             _ShutDownTimer.Interval = 100
+            _ShutDownTimer.AutoReset = False
             AddHandler _ShutDownTimer.Elapsed, AddressOf Shutdown_Tick
             _ShutDownTimer.Enabled = True
         Catch ex As Exception
@@ -396,6 +409,9 @@ Public Class clHw200Coin
             Loop
 
             If _ShutDownCount > 20 Then
+                Do While _PendingReads > 0
+                    System.Threading.Thread.Sleep(10)
+                Loop
                 ' Handles are tested against 0 here, while elsewhere failure is -1.
                 If HIDHandle <> 0 Then
                     FileIOApiDeclarations.CloseHandle(HIDHandle)
