@@ -187,6 +187,7 @@ Public Class MEIBillAcceptor
             'clear status and RJ so message to change bill acceptor states can get through
             _HostMessage(4) = _HostMessage(4) And Not MARS_STACK_REQUEST 'stack out JIC
             _HostMessage(4) = _HostMessage(4) And Not MARS_RETURN_REQUEST 'return out JIC
+            _HostMessage(7) = _HostMessage(1) Xor _HostMessage(2) Xor _HostMessage(3) Xor _HostMessage(4) Xor _HostMessage(5)
 
             SerialPort.Write(_HostMessage, 0, _HostMessage.Length)
             _Log.AddEntry(BookingLog.LogSource.BillAcceptor, "host: " & HostMessage)
@@ -245,6 +246,7 @@ Public Class MEIBillAcceptor
                 If _ShutingDown Then
                     ' I just sent a disable command and this messes with us.... dont do ANYTHING
                     SerialPort.DiscardInBuffer()
+                    Exit Sub
                 Else
                     _Log.AddEntry(BookingLog.LogSource.BillAcceptor, "BAD Message:" & AcceptorByte(0).ToString())
                     SerialPort.DiscardInBuffer()
@@ -533,6 +535,7 @@ Public Class MEIBillAcceptor
     Private Sub StartTakingCurrency()
         GlobalSettings.Log.AddEntry(BookingLog.LogSource.BillAcceptor, "StartTakingCurrency")
         _HostMessage(3) = _BillsToAccept
+        _ShutingDown = False
     End Sub
     Private Sub StopTakingCurrency()
         'Turn off the bill acceptor
