@@ -145,7 +145,7 @@ Public Class BookingJournal
             Catch ex As Exception
                 GlobalSettings.Log.AddEntry(BookingLog.LogSource.BookingService, "Error Reading from Journal file: " & ex.Message)
                 'create a backup of the problem file (will probably have to handle manually, not always an error)
-                File.CopyTo(File.FullName & ".bad")
+                File.CopyTo(File.FullName & ".bad", True)
                 File.Delete()
                 GlobalSettings.Log.BackupLog()
             End Try

@@ -22,6 +22,8 @@ Public Class GlobalSettings
                 SiteRegistry = Nothing
             End If
 
+            If Not Database Is Nothing Then Database.CloseConnection()
+
         Catch
 
         End Try
