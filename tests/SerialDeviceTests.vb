@@ -104,6 +104,26 @@ Public Class SerialDeviceTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A bill acceptor that answers the probe but cannot be set up, here for a missing setting, is
+    ''' probed for again until it can.
+    ''' </summary>
+    <Fact>
+    Public Sub BillAcceptorThatCannotBeSetUpIsProbedForAgain()
+        Using kiosk As New KioskService(Bills)
+            KioskService.Execute("DELETE FROM registry WHERE name = 'Accept1'")
+            kiosk.StartSerialDevices()
+            kiosk.Plug("bill")
+            kiosk.Start()
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("billAcceptor failed to Initialize"), 30))
+            KioskService.Execute("INSERT INTO registry VALUES (1, 1, 1, 0, 'Accept1', 'True')")
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("BillAcceptor: host: "), 30))
+            kiosk.OpenSession(0)
+            kiosk.Put("bill", "5")
+            Assert.True(KioskService.Booked("qty5 = 1", 1))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub StopDisablesTheBillAcceptorAndClosesItsPort()
         Using kiosk As KioskService = StartWith(Bills, "bill")

@@ -139,12 +139,12 @@ Public Class Acceptors
     Private Sub DetectionTimer_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles _DetectionTimer.Elapsed
         Try
             ' The timer is stopped inside the lock so a slow serial probe cannot overlap the next
-            ' tick. Finally restarts it on every path, so detection keeps running for the life of
-            ' the object.
+            ' tick. Finally restarts it on every path until Shutdown has finished, so detection
+            ' keeps running until then.
             SyncLock objLock
                 _DetectionTimer.Stop()
                 If Not _FoundBillAcceptor Then
-                    If libBookingKiosk.GlobalSettings.SiteOptions.ATMBillAcceptorEnable Then
+                    If _BillAcceptorMasterEnable AndAlso libBookingKiosk.GlobalSettings.SiteOptions.ATMBillAcceptorEnable Then
                         MEI_Bill_Init()
                         ' When nothing answers, retries slow to 500 ms. The failure and
                         ' connection-lost handlers set the interval back to 250 ms.
@@ -156,7 +156,7 @@ Public Class Acceptors
                 ' coin acceptor is found, probing stops until a failure handler clears the flag.
                 If (_CoinType = CoinAcceptorType.MunzPrufer) OrElse (_FoundCoinAcceptor) Then
 
-                ElseIf libBookingKiosk.GlobalSettings.SiteOptions.CoinEnable Then
+                ElseIf _CoinAcceptorMasterEnable AndAlso libBookingKiosk.GlobalSettings.SiteOptions.CoinEnable Then
                     If _CoinType = CoinAcceptorType.MEI Then
                         MEI_HII_Coin_Init()
                         If _FoundCoinAcceptor = False Then _DetectionTimer.Interval = 500
@@ -169,7 +169,7 @@ Public Class Acceptors
         Catch ex As Exception
             _Log.AddEntry(BookingLog.LogSource.Acceptors, "Error during detection: " & ex.ToString)
         Finally
-            _DetectionTimer.Start()
+            If Not _Shutdown Then _DetectionTimer.Start()
         End Try
     End Sub
     Private Function MEI_CCT_Coin_Init() As Boolean
@@ -319,6 +319,11 @@ Public Class Acceptors
                 ' The found port stays open and is handed to the acceptor, so it must not be
                 ' closed after the loop.
                 If Not _BillAcceptor.Initialize(_BillAcceptorPort) Then
+                    ' The port is closed and a fresh acceptor made, so the next detection tick
+                    ' probes again.
+                    _BillAcceptorPort.Close()
+                    _BillAcceptor = New libBookingKiosk.MEIBillAcceptor(_Log)
+                    _FoundBillAcceptor = False
                     Throw New Exception("billAcceptor failed to Initialize on port " & _BillAcceptorPort.ToString)
                 End If
                 AddHandler _BillAcceptor.Stacked, AddressOf BillAcceptorStacked
@@ -417,7 +422,12 @@ Public Class Acceptors
         Try
             If (_MeiCCTCoinAcceptor IsNot Nothing) And (_FoundCoinAcceptor) Then
                 _MeiCCTCoinAcceptor.enabled = False
+                _MeiCCTCoinAcceptor.Close()
             End If
+        Catch
+        End Try
+        Try
+            If _MeiCoinAcceptor IsNot Nothing Then _MeiCoinAcceptor.Term()
         Catch
         End Try
         Try
@@ -431,6 +441,7 @@ Public Class Acceptors
         Catch
 
         End Try
+        _DetectionTimer.Stop()
 
 
     End Sub
