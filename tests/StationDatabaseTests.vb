@@ -8,9 +8,14 @@ Public Class StationDatabaseTests
     <Fact>
     Public Sub StartsOnceThisMachinesStationRowIsThere()
         Using kiosk As New KioskService(withStation:=False)
+            KioskService.Execute("DELETE FROM registry WHERE name = 'KioskBillAcceptorEnable'")
             kiosk.Start(waitForSoap:=False)
             Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("Could not find station entry in stations table."), 30))
             KioskService.AddStation()
+            ' The start now fails after the SOAP host has opened, and is tried again.
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("The registry has no setting KioskBillAcceptorEnable."), 30))
+            KioskService.Execute("INSERT INTO registry VALUES (1, 1, 1, 0, 'KioskBillAcceptorEnable', 'False')")
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("New Acceptor Instantiated"), 30))
             Assert.True(KioskService.WaitFor(Function() kiosk.Soap("KioskServiceName") = "BookingKiosk", 30))
             Assert.Equal("false", kiosk.Soap("KioskRunning"))
         End Using
@@ -73,6 +78,35 @@ Public Class StationDatabaseTests
             Assert.True(KioskService.WaitFor(Function() kiosk.Journals().Length = 1, 10))
             Assert.EndsWith(unknown & ".jrn.bad", kiosk.Journals()(0))
             Assert.Equal(0L, CLng(KioskService.Execute("SELECT count(*) FROM pending_cash_loads WHERE entity_id = 999")))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A coin whose booking waits on a slow database when the recovery timer runs, a minute after the
+    ''' start, is booked once.
+    ''' </summary>
+    <Fact>
+    Public Sub RecoveryDoesNotBookAgainAnItemBeingBooked()
+        Using kiosk As New KioskService(New Dictionary(Of String, String) From {{"KioskCoinEnable", "True"}, {"CoinEnable", "True"}, {"KioskCoinType", "1"}})
+            kiosk.Plug("hii")
+            kiosk.Start()
+            Dim started As Date = Date.Now
+            Assert.True(KioskService.WaitFor(Function() kiosk.Soap("FoundCoinAcceptor") = "true", 10))
+            kiosk.OpenSession(0)
+            Threading.Thread.Sleep(started.AddSeconds(45) - Date.Now)
+            Using connection As New Npgsql.NpgsqlConnection(KioskService.ConnectString)
+                connection.Open()
+                Dim slow As Npgsql.NpgsqlTransaction = connection.BeginTransaction()
+                Call New Npgsql.NpgsqlCommand("LOCK TABLE pending_cash_loads IN EXCLUSIVE MODE", connection, slow).ExecuteNonQuery()
+                kiosk.Put("hii", "6")
+                Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("AddDeposit: TwentyFiveCent"), 10))
+                kiosk.Soap("DisableKiosk")
+                Threading.Thread.Sleep(started.AddSeconds(68) - Date.Now)
+                slow.Rollback()
+            End Using
+            Assert.True(KioskService.WaitFor(Function() kiosk.Log().Contains("Recovered item"), 20))
+            Threading.Thread.Sleep(2000)
+            Assert.Equal(1, KioskService.Loads("qty25_cent = 1"))
         End Using
     End Sub
 

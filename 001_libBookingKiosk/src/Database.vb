@@ -83,6 +83,15 @@ Public Class Database
     End Sub
 
     ''' <summary>
+    ''' Whether a pending cash load with the item's guid is saved.
+    ''' </summary>
+    Public Function DBPendingCashLoadSaved(ByVal ItemGuid As Guid) As Boolean
+        SyncLock _Lock
+            Return CLng(Command("SELECT count(*) FROM pending_cash_loads WHERE item_guid = @p0", ItemGuid).ExecuteScalar()) > 0
+        End SyncLock
+    End Function
+
+    ''' <summary>
     ''' The value of a registry setting, or Nothing when it is not set.
     ''' </summary>
     Public Function DBReadRegistry(ByVal SiteID As Integer, ByVal AppID As Integer, ByVal StationID As Integer, ByVal UserID As Integer, ByVal Name As String) As String

@@ -229,11 +229,14 @@ Public Class BookingKiosk
                     libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "NO DATABASE")
                 End If
 
-                libBookingKiosk.GlobalSettings.Database.DBSavePendingCashLoad(credit)
+                ' An item is saved once, even when recovery hands it on again while it is being saved.
+                If Not libBookingKiosk.GlobalSettings.Database.DBPendingCashLoadSaved(ItemGuid) Then
+                    libBookingKiosk.GlobalSettings.Database.DBSavePendingCashLoad(credit)
 
-                ' Each True in the credit queue is one signal for IsNewCredit, and it is queued
-                ' only after the row is saved.
-                _CreditQueue.Enqueue(True)
+                    ' Each True in the credit queue is one signal for IsNewCredit, and it is queued
+                    ' only after the row is saved.
+                    _CreditQueue.Enqueue(True)
+                End If
 
                 libBookingKiosk.GlobalSettings.Journal.DeleteEntry(ItemGuid)
                 libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "stacked " & Deposit.ToString)
@@ -271,14 +274,15 @@ Public Class BookingKiosk
             Systemlog("Booking Kiosk starting up", EventLogEntryType.Information)
             'Start/restart the sync service
             Try
-                ' Any process whose name equals the service name is killed. The service is then
-                ' started if it reports Stopped.
+                ' Any process whose name equals the service name is killed, and its stop is waited
+                ' for. The service is then started if it reports Stopped.
                 Dim tmpService As ServiceProcess.ServiceController = System.ServiceProcess.ServiceController.GetServices.Where(Function(S) S.ServiceName = "LockdownBookingMonitor").FirstOrDefault()
                 If tmpService IsNot Nothing Then
                     Dim services() As Process = Process.GetProcessesByName(tmpService.ServiceName)
                     Dim Service As Process
                     For Each Service In services
                         Service.Kill()
+                        tmpService.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
                     Next
                 End If
                 If Not tmpService Is Nothing AndAlso tmpService.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
@@ -498,7 +502,7 @@ Public Class BookingKiosk
 
     ''' <summary>
     ''' This one-shot timer keeps startup work out of OnStart. Any failure undoes the database setup
-    ''' and re-arms the timer, so startup is retried every second until it completes.
+    ''' and the SOAP host and re-arms the timer, so startup is retried every second until it completes.
     ''' </summary>
     Private Sub timStartup_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timStartup.Elapsed
         Try
@@ -550,6 +554,8 @@ Public Class BookingKiosk
             libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, ex.Message)
 
             libBookingKiosk.GlobalSettings.UnInitializeDatabase()
+            ' The host is let go, so the next try can open its port again.
+            If _CommunicationServ IsNot Nothing Then _CommunicationServ.Abort()
             timStartup.Interval = 1000
             timStartup.AutoReset = False
             timStartup.Enabled = True
