@@ -8,10 +8,10 @@ Public Class Encryption
 
     Public Shared Function Encrypt(ByVal strText As String, ByVal strEncrKey As String) As String
 
-        Dim byKey() As Byte = {&H7C, &H2F, &H16, &H1B, &H99, &H82, &HF1, &HF2}
+        Dim byIV() As Byte = {&H7C, &H2F, &H16, &H1B, &H99, &H82, &HF1, &HF2}
 
         Try
-            Dim byteInput() As Byte = Encoding.UTF8.GetBytes(Left(strEncrKey, 8))
+            Dim byteKey() As Byte = Encoding.UTF8.GetBytes(Left(strEncrKey, 8))
 
             Dim byteText() As Byte = Encoding.UTF8.GetBytes(strText)
 
@@ -21,7 +21,7 @@ Public Class Encryption
             Dim ms As New System.IO.MemoryStream
 
             Dim cs As New CryptoStream _
-                (ms, objDESCrypto.CreateEncryptor(byteInput, byKey), _
+                (ms, objDESCrypto.CreateEncryptor(byteKey, byIV), _
                 CryptoStreamMode.Write)
 
             cs.Write(byteText, 0, byteText.Length)
@@ -39,13 +39,13 @@ Public Class Encryption
 
     Public Shared Function Decrypt(ByVal strText As String, ByVal sDecrKey As String) As String
 
-        Dim byKey() As Byte = {&H7C, &H2F, &H16, &H1B, &H99, &H82, &HF1, &HF2}
+        Dim byIV() As Byte = {&H7C, &H2F, &H16, &H1B, &H99, &H82, &HF1, &HF2}
 
         Dim inputByteArray(strText.Length) As Byte
 
         Try
 
-            Dim byteInput() As Byte = System.Text.Encoding.UTF8.GetBytes(Left(sDecrKey, 8))
+            Dim byteKey() As Byte = System.Text.Encoding.UTF8.GetBytes(Left(sDecrKey, 8))
 
             Dim objDESCrypto As New  _
             System.Security.Cryptography.DESCryptoServiceProvider()
@@ -55,7 +55,7 @@ Public Class Encryption
             Dim ms As New System.IO.MemoryStream
 
             Dim cs As New CryptoStream _
-                (ms, objDESCrypto.CreateDecryptor(byteInput, byKey), _
+                (ms, objDESCrypto.CreateDecryptor(byteKey, byIV), _
                 CryptoStreamMode.Write)
 
             cs.Write(inputByteArray, 0, inputByteArray.Length)

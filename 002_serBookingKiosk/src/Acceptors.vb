@@ -182,7 +182,7 @@ Public Class Acceptors
         sp.Parity = Parity.None
 
         Dim buffer(16) As Byte
-        Dim NAKbuff(4) As Byte
+        Dim ReadCreditBuff(4) As Byte
 
         buffer(0) = 0
         buffer(1) = 0
@@ -203,11 +203,11 @@ Public Class Acceptors
         buffer(16) = 0
         Dim Found As Boolean = False
 
-        NAKbuff(0) = 2
-        NAKbuff(1) = 0
-        NAKbuff(2) = 1
-        NAKbuff(3) = &HE5
-        NAKbuff(4) = &H18
+        ReadCreditBuff(0) = 2
+        ReadCreditBuff(1) = 0
+        ReadCreditBuff(2) = 1
+        ReadCreditBuff(3) = &HE5
+        ReadCreditBuff(4) = &H18
 
         ' Every serial port is probed with one reused SerialPort object. On a match the loop exits
         ' before Close, so the open port is what Init receives.
@@ -215,7 +215,7 @@ Public Class Acceptors
             sp.PortName = s
             Try
                 sp.Open()
-                sp.Write(NAKbuff, 0, NAKbuff.Length)
+                sp.Write(ReadCreditBuff, 0, ReadCreditBuff.Length)
                 Thread.Sleep(35)
                 Try
                     sp.Read(buffer, 0, 5)

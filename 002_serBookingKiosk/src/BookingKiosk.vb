@@ -319,8 +319,8 @@ Public Class BookingKiosk
 #End Region
 
 #Region " Acceptor Auto Disable "
-    Dim l As Integer
-    Dim m As Integer
+    Dim _BillAcceptorMissingTicks As Integer
+    Dim _CoinAcceptorMissingTicks As Integer
     Private Sub AcceptorMonitorElapsed(ByVal sender As Object, ByVal e As EventArgs)
         Try
 
@@ -332,26 +332,26 @@ Public Class BookingKiosk
             Else
 
                 If _Acceptors.BillAcceptorMasterEnable And _Acceptors.FoundBillAcceptor Then
-                    l = 0
+                    _BillAcceptorMissingTicks = 0
                 End If
                 If _Acceptors.CoinAcceptorMasterEnable And _Acceptors.FoundCoinAcceptor And _Acceptors.CoinType <> Acceptors.CoinAcceptorType.MunzPrufer Then
-                    m = 0
+                    _CoinAcceptorMissingTicks = 0
                 End If
 
                 ' Because of the ElseIf, the coin counter advances only on ticks where the bill
                 ' counter did not. A missing bill acceptor therefore holds back the coin count.
                 ' MunzPrufer coin acceptors are left out of both the reset and the count.
                 If _Acceptors.BillAcceptorMasterEnable And Not _Acceptors.FoundBillAcceptor Then
-                    l += 1
+                    _BillAcceptorMissingTicks += 1
                 ElseIf _Acceptors.CoinAcceptorMasterEnable And Not _Acceptors.FoundCoinAcceptor And _Acceptors.CoinType <> Acceptors.CoinAcceptorType.MunzPrufer Then
-                    m += 1
+                    _CoinAcceptorMissingTicks += 1
                 End If
 
             End If
 
             ' The monitor ticks every 30 seconds, so 6 consecutive misses is 3 minutes. Each
             ' counter resets on any tick where its acceptor is enabled and found.
-            If l = 6 Or m = 6 Then
+            If _BillAcceptorMissingTicks = 6 Or _CoinAcceptorMissingTicks = 6 Then
                 libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "Acceptor monitor detected no acceptors for 3 minutes.  Shutting down service.")
                 Me.Stop()
             End If
