@@ -96,7 +96,7 @@ Public Class MEIBillAcceptor
         Public Function BillDenomination() As MEI_Denominations
             Dim Denom As Integer
             Denom = (_Status And MEI_Status_Type.MARS_BILLVALUE) / &H800
-            If Denom >= 1 And Denom <= 7 Then
+            If Denom >= MEI_Denominations.MARS_1_DOLLAR And Denom <= MEI_Denominations.MARS_100_DOLLARS Then
                 Return Denom
             End If
             Return MEI_Denominations.MARS_UNKNOWN_DENOM
