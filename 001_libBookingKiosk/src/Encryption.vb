@@ -62,9 +62,7 @@ Public Class Encryption
 
             cs.FlushFinalBlock()
 
-            Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
-
-            Decrypt = encoding.GetString(ms.ToArray())
+            Decrypt = System.Text.Encoding.UTF8.GetString(ms.ToArray())
 
         Catch exi As Exception
 

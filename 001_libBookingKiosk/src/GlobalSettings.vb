@@ -33,7 +33,6 @@ Public Class GlobalSettings
     Public Shared Sub InitializeDatabase()
         Dim SiteList As List(Of Site)
         Dim StationList As List(Of Station)
-        Dim EventLogTFS As Diagnostics.EventLog
 
         StationConfig.DBFind()
 
@@ -62,8 +61,6 @@ Public Class GlobalSettings
         StationList = SiteDatabase.DBLoadStations()
 
         For Each s As Station In StationList
-            EventLogTFS = New Diagnostics.EventLog
-
             If s.Name.Trim.ToUpper = Environment.MachineName.Trim.ToUpper Then
                 Station = s
                 Exit For

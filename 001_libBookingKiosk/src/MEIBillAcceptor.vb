@@ -171,8 +171,6 @@ Public Class MEIBillAcceptor
         Dim AcceptorMsgBody(10) As Byte
         Dim CheckSum As Short
 
-        Dim SerialTimeOut As TimeoutException
-
         If Not _resend Then _HostMessage(2) = _HostMessage(2) Xor &H1
 
         _HostMessage(7) = _HostMessage(1) Xor _HostMessage(2) Xor _HostMessage(3) Xor _HostMessage(4) Xor _HostMessage(5)
@@ -206,7 +204,7 @@ Public Class MEIBillAcceptor
             If AcceptorByte(0) = MSG_STX Then
                 'wait for message body
                 TimeStarted = Environment.TickCount
-                While SerialPort.BytesToRead < 10 And CInt(Environment.TickCount - TimeStarted) < 50
+                While SerialPort.BytesToRead < 10 And Environment.TickCount - TimeStarted < 50
                 End While
 
                 SerialPort.Read(AcceptorMsgBody, 0, 10)
@@ -225,7 +223,7 @@ Public Class MEIBillAcceptor
             ElseIf AcceptorByte(0) = MSG_ACCEPTOR_LENGTH Then
                 'missing header?
                 TimeStarted = Environment.TickCount
-                While SerialPort.BytesToRead < 9 And CInt(Environment.TickCount - TimeStarted) < 50
+                While SerialPort.BytesToRead < 9 And Environment.TickCount - TimeStarted < 50
                 End While
 
                 SerialPort.Read(AcceptorMsgBody, 0, 9)
@@ -271,15 +269,13 @@ Public Class MEIBillAcceptor
             End If
 
         Catch ex As TimeoutException
-            SerialTimeOut = ex
-
             _Log.AddEntry(BookingLog.LogSource.BillAcceptor, "Bill Acceptor busy Timeout# " & _Timeouts)
             If _Timeouts < 25 Then
                 _Timeouts = _Timeouts + 1
                 _resend = True
             Else
                 _PollTimer.Stop()
-                Throw New Exception("Bill Acceptor Failed!", SerialTimeOut)
+                Throw New Exception("Bill Acceptor Failed!", ex)
             End If
         End Try
         SerialPort.DiscardInBuffer() 'This shouldnt be necessary but debugging crap somtimes goes nuts
@@ -399,7 +395,6 @@ Public Class MEIBillAcceptor
 
             RetVal = True
         Catch ex As Exception
-            Dim log As New EventLog("Application")
             EventLog.WriteEntry("Booking Kiosk", "Bill Acceptor Init Error" & ControlChars.NewLine & ex.Message, EventLogEntryType.Error)
         End Try
         Return RetVal

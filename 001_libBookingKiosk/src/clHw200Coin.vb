@@ -89,7 +89,6 @@ Public Class clHw200Coin
     Private Function FindTheHid() As Boolean
         Dim DeviceFound As Boolean
         Dim DevicePathName(127) As String
-        Dim GUIDString As String
         Dim HidGuid As System.Guid
         Dim LastDevice As Boolean
         Dim MemberIndex As Integer
@@ -112,7 +111,6 @@ Public Class clHw200Coin
             MyProductID = 1
 
             HidApiDeclarations.HidD_GetHidGuid(HidGuid)
-            GUIDString = HidGuid.ToString
 
             DeviceFound = MyDeviceManagement.FindDeviceFromGuid(HidGuid, DevicePathName)
 
@@ -286,7 +284,6 @@ Public Class clHw200Coin
         Dim MyReadInputReportDelegate As ReadInputReportDelegate
         Dim LogText As String
         Dim ReceivedByte As Byte
-        Dim MyEventLog As EventLog
 
         Try
             InputReportBuffer = Nothing
@@ -350,7 +347,6 @@ Public Class clHw200Coin
                 MyDeviceDetected = False
             End If
         Catch ex As Exception
-            MyEventLog = New EventLog("Application")
             ' Errors in the reply handler go to the Windows Application event log under the source
             ' "Booking kiosk".
             EventLog.WriteEntry("Booking kiosk", "Coin Aceptor Error" & vbCrLf & ex.Message & vbCrLf & ex.ToString, EventLogEntryType.Error)

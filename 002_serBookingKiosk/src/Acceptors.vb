@@ -501,8 +501,6 @@ Public Class Acceptors
                             _Log.AddEntry(BookingLog.LogSource.Acceptors, "BillAcceptorStoping = False")
                             _BillAcceptor.Enable = False
                             WaitStop = True
-                            Dim StatusDecoder As New MEIBillAcceptor.MEIStatusDecoder
-                            StatusDecoder.StatusBits = _BillAcceptor.AcceptorResponse.StatusBits
                         Catch ex As Exception
                         End Try
                     Else

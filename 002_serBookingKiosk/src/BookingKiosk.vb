@@ -3,12 +3,10 @@ Imports System.Timers
 Public Class BookingKiosk
     Inherits System.ServiceProcess.ServiceBase
 
-    Private _KioskServiceName As String
     Public ReadOnly Property KioskServiceName() As String
         Get
             ' ServiceName is read on every access, so this property follows any change to it.
-            Me._KioskServiceName = Me.ServiceName
-            Return Me._KioskServiceName
+            Return Me.ServiceName
         End Get
     End Property
 
@@ -184,7 +182,6 @@ Public Class BookingKiosk
         ' including items replayed by recovery.
         SyncLock _DepositLock
             'Dont let depositstarts start in parralel
-            Dim GlobalSettings As New libBookingKiosk.GlobalSettings
             Try
                 libBookingKiosk.GlobalSettings.Log.AddEntry(libBookingKiosk.BookingLog.LogSource.BookingService, "AddDeposit: " & Deposit.ToString)
                 Dim credit As New libBookingKiosk.PendingCashLoad
