@@ -3,7 +3,7 @@
 # (default bookingkiosk), owned by the role kiosk (password kiosk), with the library's schema loaded.
 set -eu
 db=${1:-bookingkiosk}
-schema=$(cd "$(dirname "$0")/.." && pwd)/001_libBookingKiosk/src/schema.sql
+schema=$(cd "$(dirname "$0")/.." && pwd)/libBookingKiosk/schema.sql
 pg_ctlcluster 15 main start >/dev/null 2>&1 || true
 until pg_isready -q -h localhost; do sleep 0.2; done
 asadmin() { runuser -u postgres -- psql -qtAX -v ON_ERROR_STOP=1 "$@"; }

@@ -5,7 +5,7 @@
 # the service's serial port probing, with Mono set up for the serial stand-ins' pseudo-terminals.
 set -eu
 here=$(cd "$(dirname "$0")" && pwd)
-dir=$(cd "${1:-$here/../002_serBookingKiosk/src/bin/Debug/net48}" && pwd)
+dir=$(cd "${1:-$here/../serBookingKiosk/bin/Debug/net48}" && pwd)
 MONO_CONFIG=$(bash "$here/mono-config.sh")
 export MONO_CONFIG
 exec unshare -m sh -c 'for p in /dev/ttyS*; do [ -e "$p" ] && mount --bind /dev/null "$p"; done

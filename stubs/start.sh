@@ -13,7 +13,7 @@ port=${KIOSK_PORT:-8090}
 coin=${KIOSK_COIN_TYPE:-2}
 export KIOSK_DEVICES=${KIOSK_DEVICES:-/tmp/kiosk-devices}
 run=${KIOSK_RUN:-/tmp/kiosk-run}
-bin=$here/../002_serBookingKiosk/src/bin/Debug/net48
+bin=$here/../serBookingKiosk/bin/Debug/net48
 mkdir -p "$KIOSK_DEVICES" "$run"
 coin_devices=(hw200 hii cctalk)
 for device in bill "${coin_devices[$coin]}"; do

@@ -37,7 +37,7 @@ Public Class KioskService
             File.Copy(f, Path.Combine(Folder, Path.GetFileName(f)))
         Next
         Dim config As New XmlDocument
-        config.Load(Path.Combine(Root, "002_serBookingKiosk", "src", "bin", New DirectoryInfo(bin).Parent.Name, "net48", "serBookingKiosk.exe.config"))
+        config.Load(Path.Combine(Root, "serBookingKiosk", "bin", New DirectoryInfo(bin).Parent.Name, "net48", "serBookingKiosk.exe.config"))
         For Each add As XmlElement In config.SelectNodes("/configuration/connectionStrings/add")
             add.SetAttribute("connectionString", ConnectString)
         Next
